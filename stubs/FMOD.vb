@@ -86,10 +86,14 @@ Namespace FMOD
             bits = wave.BitsPerSample
             If wave.Encoding = NAudio.Wave.WaveFormatEncoding.IeeeFloat Then
                 format = SOUND_FORMAT.PCMFLOAT
-            ElseIf bits Mod 8 = 0 AndAlso bits >= 8 AndAlso bits <= 32 Then
-                format = CType(bits \ 8, SOUND_FORMAT)
             Else
-                format = SOUND_FORMAT.NONE
+                Select Case bits
+                    Case 8 : format = SOUND_FORMAT.PCM8
+                    Case 16 : format = SOUND_FORMAT.PCM16
+                    Case 24 : format = SOUND_FORMAT.PCM24
+                    Case 32 : format = SOUND_FORMAT.PCM32
+                    Case Else : format = SOUND_FORMAT.NONE
+                End Select
             End If
             Return RESULT.OK
         End Function
