@@ -79,8 +79,11 @@ Module FMOD_Ex
 
                                 Dim bytesread As UInt32
                                 ' On failure, bytesread is printed with the error to show how much
-                                ' of the data arrived.
+                                ' of the data arrived. The buffer is pinned so that a garbage
+                                ' collection can't move it while readData writes to its address.
+                                Dim bufferHandle As Runtime.InteropServices.GCHandle = Runtime.InteropServices.GCHandle.Alloc(buffer, Runtime.InteropServices.GCHandleType.Pinned)
                                 result = LoadedSound.readData(Runtime.InteropServices.Marshal.UnsafeAddrOfPinnedArrayElement(buffer, 0), bytelength, bytesread)
+                                bufferHandle.Free()
                                 If result <> FMOD.RESULT.OK Then
                                     Console.WriteLine("Couldn't read the sound: {0} ({1}/{2} read)", result, bytesread, bytelength)
                                 Else

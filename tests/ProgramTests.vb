@@ -8,8 +8,10 @@ Public Class ProgramTests
         Directory.Delete(Folder, True)
     End Sub
 
-    Private Function Run() As String
+    ' With gcStress, the runtime collects garbage at every allocation, moving any buffer not pinned.
+    Private Function Run(Optional gcStress As Boolean = False) As String
         Dim start As New ProcessStartInfo("dotnet", Path.Combine(AppContext.BaseDirectory, "FMODEx.dll")) With {.WorkingDirectory = Folder, .RedirectStandardOutput = True}
+        If gcStress Then start.Environment("DOTNET_GCStress") = "1"
         Using program = Process.Start(start)
             Dim output = program.StandardOutput.ReadToEnd()
             program.WaitForExit()
@@ -41,9 +43,11 @@ Public Class ProgramTests
     Public Sub SplitsStereoSoundIntoOneRawFilePerChannel()
         WriteWav(New WaveFormat(8000, 16, 2), Pcm16({0, -1, 1000, 2, -32768, 300, 32767, -4000}))
 
-        Assert.Equal(FormatLines("PCM16", 2, 16), Run())
-        Assert.Equal(Pcm16({0, 1000, -32768, 32767}), ReadFile("channel_00.raw"))
-        Assert.Equal(Pcm16({-1, 2, 300, -4000}), ReadFile("channel_01.raw"))
+        For Each gcStress In {False, True}
+            Assert.Equal(FormatLines("PCM16", 2, 16), Run(gcStress))
+            Assert.Equal(Pcm16({0, 1000, -32768, 32767}), ReadFile("channel_00.raw"))
+            Assert.Equal(Pcm16({-1, 2, 300, -4000}), ReadFile("channel_01.raw"))
+        Next
     End Sub
 
     <Fact>
