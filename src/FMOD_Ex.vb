@@ -111,7 +111,7 @@ Module FMOD_Ex
                                         Try
                                             ' X2 gives two uppercase hex digits, so channel 10
                                             ' goes to channel_0A.raw.
-                                            Dim filename As String = (String.Format("channel_{0:X2}.raw", i))
+                                            Dim filename As String = String.Format("channel_{0:X2}.raw", i)
                                             ' OpenOrCreate does not truncate, so a longer file
                                             ' left from an earlier run would keep its trailing
                                             ' bytes after the new samples; deleting first makes
